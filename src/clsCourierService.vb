@@ -774,11 +774,11 @@ Public Class clsCourierService
                     .ConsigneeAddress2 = fulladdress.ToString.Substring(30, 30)
                     .ConsigneeAddress3 = fulladdress.ToString.Substring(60)
                 End If
-                If fulladdress.ToString.Length > 30 And ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString.Length <= 60 Then
+                If fulladdress.ToString.Length > 30 And fulladdress.ToString.Length <= 60 Then
                     .ConsigneeAddress1 = fulladdress.ToString.Substring(0, 30)
                     .ConsigneeAddress2 = fulladdress.ToString.Substring(30)
                 End If
-                If ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString.Length <= 30 Then
+                If fulladdress.ToString.Length <= 30 Then
                     .ConsigneeAddress1 = fulladdress
                 End If
                 .ConsigneePincode = ObjConn.CheckNull(dtcity.Rows(0)("pincode"), GetType(String))
