@@ -122,17 +122,16 @@ Public Class clsCourierService
             query = ""
             query = "select fieldid from comn_fieldmaster Where fieldfor='SI' And fieldtypeid in (select typeid from comn_fieldmaster_types Where typename='Courier Company Name')"
             dtOtherDetails = ObjConn.ReturnDataTable(query)
+            ' If no field has the 'Courier Company Name' type, the courier name is not written.
             If dtOtherDetails.Rows.Count > 0 Then
-                ' If no field has the 'Courier Company Name' type, Fieldid keeps the AWB field id
-                ' found above.
                 Fieldid = dtOtherDetails.Rows(0)(0)
-            End If
-            dtCourierDetails = ObjConn.ReturnDataTable("Select * from  sale_sifielddetail Where siid=" & Invoiceid & " and fieldid in (" & Fieldid & ")")
-            If dtCourierDetails.Rows.Count = 0 Then
-                ObjConn.ExecuteQuery("insert into sale_sifielddetail (siid,fieldid,fieldvalue) values (" & Invoiceid & "," & Fieldid & ",'" & Replace(CourierName, "'", "''") & "')", ObjConn.Conn, objTrans)
-            Else
-                ' Unlike the AWB field, the courier name is always overwritten.
-                ObjConn.ExecuteQuery("Update sale_sifielddetail set fieldvalue='" & Replace(CourierName, "'", "''") & "' Where siid=" & Invoiceid & " And fieldid=" & Fieldid & "", ObjConn.Conn, objTrans)
+                dtCourierDetails = ObjConn.ReturnDataTable("Select * from  sale_sifielddetail Where siid=" & Invoiceid & " and fieldid in (" & Fieldid & ")")
+                If dtCourierDetails.Rows.Count = 0 Then
+                    ObjConn.ExecuteQuery("insert into sale_sifielddetail (siid,fieldid,fieldvalue) values (" & Invoiceid & "," & Fieldid & ",'" & Replace(CourierName, "'", "''") & "')", ObjConn.Conn, objTrans)
+                Else
+                    ' Unlike the AWB field, the courier name is always overwritten.
+                    ObjConn.ExecuteQuery("Update sale_sifielddetail set fieldvalue='" & Replace(CourierName, "'", "''") & "' Where siid=" & Invoiceid & " And fieldid=" & Fieldid & "", ObjConn.Conn, objTrans)
+                End If
             End If
 
             ' awbnodetail is always rewritten, even with an empty list.

@@ -76,7 +76,10 @@ insert into sale_salesinvoicedetail values (1001,100,500,1,2,3,500,590),(1002,10
         Assert.Equal("5001", Ship(100))
         Assert.Equal("1=400001;2=5001;3=SAFEXPRESS", Fields(100))
         Assert.Equal("", Value("select awbnodetail from sale_salesinvoice where invoiceid=100"))
+        ' Without a 'Courier Company Name' field only the number is written.
+        Run("delete from comn_fieldmaster where fieldid=3")
         Assert.Equal("5002", Ship(101))
+        Assert.Equal("1=400001;2=5002", Fields(101))
         Assert.Equal("True", Value("select isfullyused from comn_fixedseriescourierconfiguration"))
         ' The stored number is kept, so nothing is asked of the used-up series.
         Assert.Equal("5001", Ship(100))
