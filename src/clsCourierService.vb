@@ -552,12 +552,10 @@ Public Class clsCourierService
                     .ConsigneeAddress1 = ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString
                 End If
                 .ConsigneePincode = ObjConn.CheckNull(dtcity.Rows(0)("pincode"), GetType(String))
-                ' Keeps the last five characters of the invoice number. For example, "INV-000457"
-                ' (10 characters) gives Mid(s, 6, 5) = "00457". Numbers shorter than five
-                ' characters put the start below 1, which makes Mid throw. This runs outside the
-                ' Try, so the exception reaches the caller.
-                .InvoiceNo = Mid(ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString, ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString.Length - 4, 5)
-                .CreditReferenceNo = Mid(ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString, ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString.Length - 4, 5)
+                ' Keeps the last five characters of the invoice number, e.g. "INV-000457" gives
+                ' "00457"; a shorter number is kept whole.
+                .InvoiceNo = Right(ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString, 5)
+                .CreditReferenceNo = Right(ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString, 5)
                 .FullInvoiceno = ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString
 
                 ' Weight here is the summed alternate quantity, unlike FedEx, which uses item

@@ -156,7 +156,7 @@ insert into sale_salesinvoicedetail values (1001,100,500,1,2,3,500,590),(1002,10
 
     <Fact>
     Public Sub BlueDartRecordsItsWaybillNumber()
-        Run("insert into sale_sifielddetail values (100,1,'400003')")
+        Run("insert into sale_sifielddetail values (100,1,'400003'); update sale_salesinvoice set invoiceno='V7'")
         Dim AWBNo As String = Ship(100)
         Assert.True(Result)
         Assert.Matches("^[0-9]{11}$", AWBNo)
