@@ -504,7 +504,7 @@ Public Class clsCourierService
                 .CustomerName = ObjConn.CheckNull(dt.Rows(0)("branchname"), GetType(String))   ' BookerName/Company Person Name
                 .CustomerMobile = ObjConn.CheckNull(dt.Rows(0)("contactno"), GetType(String))   'MobileNo
                 ' The address is cut into 30-character parts: above 60 characters gives three
-                ' parts, 31 to 60 gives two, under 30 gives one. Example: 75 characters become 30,
+                ' parts, 31 to 60 gives two, up to 30 gives one. Example: 75 characters become 30,
                 ' 30 and 15.
                 If ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Length > 60 Then
                     .CustomerAddress1 = ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Substring(0, 30)
@@ -515,7 +515,7 @@ Public Class clsCourierService
                     .CustomerAddress1 = ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Substring(0, 30)
                     .CustomerAddress2 = ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Substring(30)
                 End If
-                If ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Length < 30 Then
+                If ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Length <= 30 Then
                     .CustomerAddress1 = ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString
 
                 End If
@@ -548,7 +548,7 @@ Public Class clsCourierService
                     .ConsigneeAddress1 = ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString.Substring(0, 30)
                     .ConsigneeAddress2 = ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString.Substring(30)
                 End If
-                If ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString.Length < 30 Then
+                If ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString.Length <= 30 Then
                     .ConsigneeAddress1 = ObjConn.CheckNull(dtcity.Rows(0)("address"), GetType(String)).ToString
                 End If
                 .ConsigneePincode = ObjConn.CheckNull(dtcity.Rows(0)("pincode"), GetType(String))
@@ -602,7 +602,7 @@ Public Class clsCourierService
                         .CommodityDetail1 = ItemNameForShipping.Substring(0, 30)
                         .CommodityDetail2 = ItemNameForShipping.Substring(30)
                     End If
-                    If ItemNameForShipping.Length < 30 Then
+                    If ItemNameForShipping.Length <= 30 Then
                         .CommodityDetail1 = ItemNameForShipping
                     End If
                     ' The special instruction is limited to the first 50 characters.
@@ -731,7 +731,7 @@ Public Class clsCourierService
                     .CustomerAddress1 = ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Substring(0, 30)
                     .CustomerAddress2 = ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Substring(30)
                 End If
-                If ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Length < 30 Then
+                If ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString.Length <= 30 Then
                     .CustomerAddress1 = ObjConn.CheckNull(dt.Rows(0)("address"), GetType(String)).ToString
                 End If
                 .CustomerPincode = ObjConn.CheckNull(dt.Rows(0)("pincode"), GetType(String))
@@ -832,7 +832,7 @@ Public Class clsCourierService
                         .CommodityDetail1 = ItemNameForShipping.Substring(0, 30)
                         .CommodityDetail2 = ItemNameForShipping.Substring(30)
                     End If
-                    If ItemNameForShipping.Length < 30 Then
+                    If ItemNameForShipping.Length <= 30 Then
                         .CommodityDetail1 = ItemNameForShipping
                     End If
                     If ItemNameForShipping.Length > 50 Then
