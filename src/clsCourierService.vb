@@ -155,8 +155,6 @@ Public Class clsCourierService
         'Fedx Properties
         Dim FedxAWBGen As Fedx.AWBGenerationCommonFedx.AWBGenerationCommon = New Fedx.AWBGenerationCommonFedx.AWBGenerationCommon
         Dim dt As DataTable
-        Dim query As String
-        Dim fieldvalue As String
         Dim ActualWeight As Double
         Dim ef As String
         Dim PieceCount As Long
@@ -459,8 +457,6 @@ Public Class clsCourierService
         Dim BlueDart As BlueDart.Commonbd = New BlueDart.Commonbd
         Dim dt As DataTable
         Dim dtcity As DataTable
-        Dim query As String
-        Dim fieldvalue As String
         Dim ActualWeight As Double
         Dim ef As String
         Dim BDmainobj As BlueDart.class1
@@ -669,7 +665,6 @@ Public Class clsCourierService
         Dim dt As DataTable
         Dim dtcity As DataTable
         Dim PayCODLogTYPE As String
-        Dim fieldvalue As String
         Dim ActualWeight As Double
         Dim ef As String
         Dim BDmainobj As BlueDartAPI.AWBGenerator
