@@ -97,7 +97,7 @@ Public Class clsCourierService
 
         ' Nothing is written unless a number was obtained. This False return sets no ErrorMsg of
         ' its own.
-        If AWBNO.ToString <> "" Then
+        If AWBNO <> "" Then
             query = ""
             query = "select fieldid from comn_fieldmaster Where fieldfor='SI' And fieldtypeid=15"
             dtOtherDetails = ObjConn.ReturnDataTable(query)
@@ -367,7 +367,7 @@ Public Class clsCourierService
                 PayCODLogTYPE = ObjConn.ReturnData("select fieldvalue from sale_sifielddetail Where siid=" & Invoiceid & " and fieldid in (select fieldid from comn_fieldmaster Where fieldname='Order Payment Mode' and fieldfor='SI')", GetType(String))
                 ' Matches "COD" in any case, or any mode containing "CASH", e.g. "Cash on
                 ' Delivery".
-                If PayCODLogTYPE.ToString.ToUpper = "COD" Or PayCODLogTYPE.ToString.ToUpper.Contains("CASH") Then
+                If PayCODLogTYPE.ToUpper = "COD" Or PayCODLogTYPE.ToUpper.Contains("CASH") Then
                     .isCodShipment = True
                     .CODAmount = CollectableAmount
                 Else
@@ -399,7 +399,7 @@ Public Class clsCourierService
                 End If
             End If
         Catch ex As Exception
-            ErrorMsg = ErrorMsg & " Error In catch :- " & ex.Message.ToString & vbNewLine
+            ErrorMsg = ErrorMsg & " Error In catch :- " & ex.Message & vbNewLine
             AWBNo = ""
             AllAWBNo = ""
             Return False
@@ -564,7 +564,7 @@ Public Class clsCourierService
                 ' The payment mode is read from a fixed field id here, while FedEx finds it by
                 ' field name.
                 PayCODLogTYPE = ObjConn.ReturnData("select fieldvalue from sale_sifielddetail Where siid=" & Invoiceid & " and fieldid=23", GetType(String))
-                If PayCODLogTYPE.ToString.ToUpper = "COD" Or PayCODLogTYPE.ToString.ToUpper.Contains("CASH") Then
+                If PayCODLogTYPE.ToUpper = "COD" Or PayCODLogTYPE.ToUpper.Contains("CASH") Then
                     .SubProductCode = "C"
                     .CollectableAmount = ObjConn.CheckNull(dtcity.Rows(0)("nettotal"), GetType(Double))
                 Else
@@ -590,7 +590,7 @@ Public Class clsCourierService
 
                 If ItemNameForShipping.Length > 0 Then
                     If ItemNameForShipping.Length > 60 Then
-                        .CommodityDetail1 = ItemNameForShipping.ToString.Substring(0, 30)
+                        .CommodityDetail1 = ItemNameForShipping.Substring(0, 30)
                         .CommodityDetail2 = ItemNameForShipping.Substring(30, 30)
                         .CommodityDetail3 = ItemNameForShipping.Substring(60)
                     End If
@@ -630,7 +630,7 @@ Public Class clsCourierService
             BDmainobj.GenerateAWB()
             ' A message containing "VALID" in any case, or one at most one character long, counts
             ' as success. Anything else returns False with AWBNo cleared.
-            If Not BlueDart.errorMsg.ToString.ToUpper.Contains("Valid".ToUpper) And BlueDart.errorMsg.Length > 1 Then
+            If Not BlueDart.errorMsg.ToUpper.Contains("VALID") And BlueDart.errorMsg.Length > 1 Then
                 AWBNo = ""
                 MsgBox(BlueDart.errorMsg)
                 Return False
@@ -758,19 +758,19 @@ Public Class clsCourierService
 
                 ' Joins address, city, state and country with " ," between them before splitting
                 ' into 30-character parts.
-                fulladdress = "" & ObjConn.CheckNull(dtcity.Rows(0)("address")) & " ," & ObjConn.CheckNull(dtcity.Rows(0)("cityname")) & " ," & ObjConn.CheckNull(dtcity.Rows(0)("statename")) & " ," & ObjConn.CheckNull(dtcity.Rows(0)("countryname")) & ""
+                fulladdress = ObjConn.CheckNull(dtcity.Rows(0)("address")) & " ," & ObjConn.CheckNull(dtcity.Rows(0)("cityname")) & " ," & ObjConn.CheckNull(dtcity.Rows(0)("statename")) & " ," & ObjConn.CheckNull(dtcity.Rows(0)("countryname"))
 
 
-                If fulladdress.ToString.Length > 60 Then
-                    .ConsigneeAddress1 = fulladdress.ToString.Substring(0, 30)
-                    .ConsigneeAddress2 = fulladdress.ToString.Substring(30, 30)
-                    .ConsigneeAddress3 = fulladdress.ToString.Substring(60)
+                If fulladdress.Length > 60 Then
+                    .ConsigneeAddress1 = fulladdress.Substring(0, 30)
+                    .ConsigneeAddress2 = fulladdress.Substring(30, 30)
+                    .ConsigneeAddress3 = fulladdress.Substring(60)
                 End If
-                If fulladdress.ToString.Length > 30 And fulladdress.ToString.Length <= 60 Then
-                    .ConsigneeAddress1 = fulladdress.ToString.Substring(0, 30)
-                    .ConsigneeAddress2 = fulladdress.ToString.Substring(30)
+                If fulladdress.Length > 30 And fulladdress.Length <= 60 Then
+                    .ConsigneeAddress1 = fulladdress.Substring(0, 30)
+                    .ConsigneeAddress2 = fulladdress.Substring(30)
                 End If
-                If fulladdress.ToString.Length <= 30 Then
+                If fulladdress.Length <= 30 Then
                     .ConsigneeAddress1 = fulladdress
                 End If
                 .ConsigneePincode = ObjConn.CheckNull(dtcity.Rows(0)("pincode"), GetType(String))
@@ -788,7 +788,7 @@ Public Class clsCourierService
 
                 ' The payment mode here is found by the 'Payment Type' field type.
                 PayCODLogTYPE = ObjConn.ReturnData("Select fieldvalue from sale_sifielddetail Where siid=" & Invoiceid & " And fieldid In (Select fieldid from comn_fieldmaster where fieldtypeid In (Select typeid from comn_fieldmaster_types where typename='Payment Type'))", GetType(String))
-                If PayCODLogTYPE.ToString.ToUpper = "COD" Or PayCODLogTYPE.ToString.ToUpper.Contains("CASH") Then
+                If PayCODLogTYPE.ToUpper = "COD" Or PayCODLogTYPE.ToUpper.Contains("CASH") Then
                     .SubProductCode = "C"
                     .CollectableAmount = ObjConn.CheckNull(dtcity.Rows(0)("nettotal"), GetType(Double))
                 Else
@@ -819,7 +819,7 @@ Public Class clsCourierService
 
                 If ItemNameForShipping.Length > 0 Then
                     If ItemNameForShipping.Length > 60 Then
-                        .CommodityDetail1 = ItemNameForShipping.ToString.Substring(0, 30)
+                        .CommodityDetail1 = ItemNameForShipping.Substring(0, 30)
                         .CommodityDetail2 = ItemNameForShipping.Substring(30, 30)
                         .CommodityDetail3 = ItemNameForShipping.Substring(60)
                     End If
@@ -855,7 +855,7 @@ Public Class clsCourierService
             BDmainobj.GenerateAWB()
             ' Uses the same message test as BlueDartAWBNo. In addition, an empty AWBNo from the
             ' library is a failure even when the message passes.
-            If Not BlueDart.errorMsg.ToString.ToUpper.Contains("Valid".ToUpper) And BlueDart.errorMsg.Length > 1 Then
+            If Not BlueDart.errorMsg.ToUpper.Contains("VALID") And BlueDart.errorMsg.Length > 1 Then
                 AWBNo = ""
                 MsgBox(BlueDart.errorMsg)
                 Return False
