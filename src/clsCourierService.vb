@@ -155,14 +155,10 @@ Public Class clsCourierService
         'Fedx Properties
         Dim FedxAWBGen As Fedx.AWBGenerationCommonFedx.AWBGenerationCommon = New Fedx.AWBGenerationCommonFedx.AWBGenerationCommon
         Dim dt As DataTable
-        Dim ActualWeight As Double
         Dim ef As String
-        Dim PieceCount As Long
         Dim PayCODLogTYPE As String
         Dim Fedx As FedxAWBGeneration
 
-        ActualWeight = 0.0
-        PieceCount = 0
         PayCODLogTYPE = ""
         ef = ""
 
@@ -352,13 +348,11 @@ Public Class clsCourierService
 
                 ' Weight is the item density, not multiplied by quantity. The query is not
                 ' aggregated, so several distinct items give several rows.
-                ActualWeight = ObjConn.ReturnData("select COALESCE(density,0) density from stor_itemmaster Where Itemid in (select ItemID from sale_salesinvoicedetail Where invoiceid=" & Invoiceid & ")", GetType(Double))
-                .ItemWeight = ActualWeight
+                .ItemWeight = ObjConn.ReturnData("select COALESCE(density,0) density from stor_itemmaster Where Itemid in (select ItemID from sale_salesinvoicedetail Where invoiceid=" & Invoiceid & ")", GetType(Double))
 
                 ' Pieces are the summed base quantities, e.g. lines of 2 and 3 give 5. An invoice
                 ' with no lines gives 0.
-                PieceCount = ObjConn.ReturnData("select COALESCE(sum(baseqty),0) from sale_salesinvoicedetail Where invoiceid=" & Invoiceid, GetType(Long))
-                .NumberOfPieces = PieceCount
+                .NumberOfPieces = ObjConn.ReturnData("select COALESCE(sum(baseqty),0) from sale_salesinvoicedetail Where invoiceid=" & Invoiceid, GetType(Long))
 
                 .FilePath = System.AppDomain.CurrentDomain.BaseDirectory
                 .AWBNo = ""
@@ -457,11 +451,9 @@ Public Class clsCourierService
         Dim BlueDart As BlueDart.Commonbd = New BlueDart.Commonbd
         Dim dt As DataTable
         Dim dtcity As DataTable
-        Dim ActualWeight As Double
         Dim ef As String
         Dim BDmainobj As BlueDart.class1
 
-        ActualWeight = 0.0
         Dim PayCODLogTYPE As String = ""
 
         dt = New DataTable
@@ -556,8 +548,7 @@ Public Class clsCourierService
 
                 ' Weight here is the summed alternate quantity, unlike FedEx, which uses item
                 ' density.
-                ActualWeight = ObjConn.ReturnData("select COALESCE(sum(altqty),0) from sale_salesinvoicedetail Where invoiceid=" & Invoiceid, GetType(Double))
-                .ActualWeight = ActualWeight
+                .ActualWeight = ObjConn.ReturnData("select COALESCE(sum(altqty),0) from sale_salesinvoicedetail Where invoiceid=" & Invoiceid, GetType(Double))
 
                 .DeclaredValue = ObjConn.CheckNull(dtcity.Rows(0)("nettotal"), GetType(Double))
 
@@ -665,13 +656,11 @@ Public Class clsCourierService
         Dim dt As DataTable
         Dim dtcity As DataTable
         Dim PayCODLogTYPE As String
-        Dim ActualWeight As Double
         Dim ef As String
         Dim BDmainobj As BlueDartAPI.AWBGenerator
 
         Dim CreditRefNo As String
 
-        ActualWeight = 0.0
         dt = New DataTable
         dtcity = New DataTable
         PayCODLogTYPE = ""
@@ -781,8 +770,7 @@ Public Class clsCourierService
                 .CreditReferenceNo = CreditRefNo
                 .FullInvoiceno = ObjConn.CheckNull(dtcity.Rows(0)("invoiceno"), GetType(String)).ToString
 
-                ActualWeight = Convert.ToDouble(Mweight)
-                .ActualWeight = ActualWeight
+                .ActualWeight = Convert.ToDouble(Mweight)
 
                 .DeclaredValue = ObjConn.CheckNull(dtcity.Rows(0)("nettotal"), GetType(Double))
 
@@ -884,14 +872,11 @@ Public Class clsCourierService
     ''' one row always comes back.
     ''' </summary>
     Private Function GenRndno() As String
-        Dim strrandomno As String = ""
         Dim randomno As DataTable = New DataTable
 
         randomno = ObjConn.ReturnDataTable("select cast(to_char(CURRENT_TIMESTAMP,'DDMMYYYYHHmiss') as TEXT) as rndno")
 
-        strrandomno = randomno.Rows(0)("rndno")
-
-        Return strrandomno
+        Return randomno.Rows(0)("rndno")
 
     End Function
 
@@ -899,7 +884,6 @@ Public Class clsCourierService
     Private Sub SaveAWBDetails(invoiceid As Object, invoicedetailid As Object, awbno As Object, destinationarea As Object, destinationlocation As Object, lenght As Object, width As Object, height As Object, weight As Object, pdffilepath As Object)
 
         Dim dt As New DataTable
-        Dim qstring As String = ""
         ' Only the column layout is needed. The fetched rows are not read, and the new row is not
         ' added to the table.
         dt = ObjConn.ReturnDataTable("select * from sale_salesinvoiceawbdetail where tableid = 0")
@@ -917,10 +901,8 @@ Public Class clsCourierService
         dr("weight") = weight
         dr("pdffilepath") = pdffilepath
 
-        qstring = ObjConn.GenerateInsertQuery(dr, "sale_salesinvoiceawbdetail", "tableid")
-
         ' The insert runs with Nothing instead of objTrans.
-        ObjConn.ExecuteQuery(qstring, ObjConn.Conn, Nothing)
+        ObjConn.ExecuteQuery(ObjConn.GenerateInsertQuery(dr, "sale_salesinvoiceawbdetail", "tableid"), ObjConn.Conn, Nothing)
     End Sub
 
 End Class
